@@ -17,9 +17,8 @@ Public Class RecycleBinInventory
         Dim shellType As Type = Nothing
         Dim shell As Object = Nothing
         Try
-            shellType = Type.GetTypeFromProgID("Shell.Application")
-            If shellType Is Nothing Then Return result
-            shell = Activator.CreateInstance(shellType)
+            shell = CreateObject("Shell.Application")
+            shellType = shell.GetType()
             ' Shell.Namespace is asked for the folder numbered ssfBITBUCKET.
             Dim recFolder As Object = shellType.InvokeMember("Namespace", Reflection.BindingFlags.InvokeMethod, Nothing, shell, New Object() {ssfBITBUCKET})
             If recFolder Is Nothing Then Return result
