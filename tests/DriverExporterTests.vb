@@ -29,9 +29,7 @@ Public Class DriverExporterTests
     <Fact>
     Public Sub FolderThatCannotBeMadeGivesMessage()
         Using tmp As New TempDir()
-            Dim blocker As String = Path.Combine(tmp.Path, "archivo")
-            File.WriteAllText(blocker, "x")
-            Assert.StartsWith("No se pudo crear la carpeta de drivers: ", DriverExporter.ExportDrivers(Path.Combine(blocker, "Drivers")))
+            Assert.StartsWith("No se pudo crear la carpeta de drivers: ", DriverExporter.ExportDrivers(tmp.PathUnderFile("Drivers")))
         End Using
     End Sub
 

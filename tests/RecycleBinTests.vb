@@ -34,9 +34,7 @@ Public Class RecycleBinTests
     <Fact>
     Public Sub DestinationThatCannotBeMadeCopiesNothing()
         Using tmp As New TempDir()
-            Dim blocker As String = Path.Combine(tmp.Path, "archivo")
-            File.WriteAllText(blocker, "x")
-            Assert.Equal(0L, RecycleBinInventory.CopyAll(Path.Combine(blocker, "Papelera"), Nothing))
+            Assert.Equal(0L, RecycleBinInventory.CopyAll(tmp.PathUnderFile("Papelera"), Nothing))
         End Using
     End Sub
 

@@ -14,6 +14,13 @@ Public Class TempDir
         Directory.CreateDirectory(Path)
     End Sub
 
+    ''' <summary>A path under a plain file, where no folder can be made.</summary>
+    Public Function PathUnderFile(name As String) As String
+        Dim blocker As String = IO.Path.Combine(Path, "archivo")
+        File.WriteAllText(blocker, "x")
+        Return IO.Path.Combine(blocker, name)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Try : Directory.Delete(Path, True) : Catch : End Try
     End Sub
