@@ -23,17 +23,17 @@ Namespace System.Management
             Dim mo As New ManagementObject()
             Select Case If(_className, "").ToLowerInvariant()
                 Case "win32_operatingsystem"
-                    mo.Values("Caption") = OsReleaseValue("PRETTY_NAME")
+                    mo.Values("Caption") = FieldOf("/etc/os-release", "PRETTY_NAME", "="c)?.Trim(""""c)
                     mo.Values("Version") = ReadTrimmed("/proc/sys/kernel/osrelease")
                     mo.Values("OSArchitecture") = If(Environment.Is64BitOperatingSystem, "64-bit", "32-bit")
                     mo.Values("InstallDate") = InstallDate()
                 Case "win32_computersystem"
                     mo.Values("Manufacturer") = ReadTrimmed("/sys/class/dmi/id/sys_vendor")
                     mo.Values("Model") = ReadTrimmed("/sys/class/dmi/id/product_name")
-                    Dim kb As String = FieldOf("/proc/meminfo", "MemTotal")
+                    Dim kb As String = FieldOf("/proc/meminfo", "MemTotal", ":"c)
                     If kb IsNot Nothing Then mo.Values("TotalPhysicalMemory") = CULng(kb.Split(" "c)(0)) * 1024UL
                 Case "win32_processor"
-                    mo.Values("Name") = FieldOf("/proc/cpuinfo", "model name")
+                    mo.Values("Name") = FieldOf("/proc/cpuinfo", "model name", ":"c)
                 Case Else
                     Return result
             End Select
@@ -49,20 +49,12 @@ Namespace System.Management
             Return File.ReadAllText(path).Trim()
         End Function
 
-        ''' <summary>The value of the first "key: value" line whose key is the one given.</summary>
-        Private Shared Function FieldOf(path As String, key As String) As String
+        ''' <summary>The value of the first "key: value" (or "key=value") line whose key is the one given.</summary>
+        Private Shared Function FieldOf(path As String, key As String, separator As Char) As String
             If Not File.Exists(path) Then Return Nothing
             For Each line In File.ReadAllLines(path)
-                Dim colon As Integer = line.IndexOf(":"c)
-                If colon > 0 AndAlso line.Substring(0, colon).Trim() = key Then Return line.Substring(colon + 1).Trim()
-            Next
-            Return Nothing
-        End Function
-
-        Private Shared Function OsReleaseValue(key As String) As String
-            If Not File.Exists("/etc/os-release") Then Return Nothing
-            For Each line In File.ReadAllLines("/etc/os-release")
-                If line.StartsWith(key & "=") Then Return line.Substring(key.Length + 1).Trim(""""c)
+                Dim sep As Integer = line.IndexOf(separator)
+                If sep > 0 AndAlso line.Substring(0, sep).Trim() = key Then Return line.Substring(sep + 1).Trim()
             Next
             Return Nothing
         End Function
