@@ -212,10 +212,9 @@ Public Class PdfWriter
         For Each w In words
             Dim candidate As String = If(current.Length = 0, w, current.ToString() + " " + w)
             Dim width As Single = If(mono, MeasureCourier(candidate, size), MeasureText(candidate, size, False))
-            ' A line is only broken when it already holds something, so a line is never emitted
-            ' empty.
-            If width > maxWidth AndAlso current.Length > 0 Then
-                lines.Add(current.ToString())
+            ' A line that holds something is emitted first, so a line is never emitted empty.
+            If width > maxWidth Then
+                If current.Length > 0 Then lines.Add(current.ToString())
                 current.Clear()
                 Dim wWidth As Single = If(mono, MeasureCourier(w, size), MeasureText(w, size, False))
                 ' A word still too wide for a full line is cut into pieces. The last piece stays

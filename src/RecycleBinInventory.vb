@@ -33,7 +33,13 @@ Public Class RecycleBinInventory
                     Dim itemType As Type = item.GetType()
                     Dim name As String = CStr(itemType.InvokeMember("Name", Reflection.BindingFlags.GetProperty, Nothing, item, Nothing))
                     Dim physPath As String = CStr(itemType.InvokeMember("Path", Reflection.BindingFlags.GetProperty, Nothing, item, Nothing))
-                    Dim isFolder As Boolean = CBool(itemType.InvokeMember("IsFolder", Reflection.BindingFlags.GetProperty, Nothing, item, Nothing))
+                    ' The shell also reports archives such as .zip files as folders; only a real
+                    ' directory is copied as one.
+                    Dim isFolder As Boolean = CBool(itemType.InvokeMember("IsFolder", Reflection.BindingFlags.GetProperty, Nothing, item, Nothing)) AndAlso Directory.Exists(physPath)
+                    ' The shell's name hides known extensions by default; the stored file keeps the
+                    ' real one.
+                    Dim ext As String = Path.GetExtension(physPath)
+                    If Not isFolder AndAlso Not name.EndsWith(ext, StringComparison.OrdinalIgnoreCase) Then name &= ext
                     ' Column 1 is used as the item's original folder and column 2 as the deletion
                     ' date, kept as the shell's display text.
                     Dim originalPath As String = GetDetail(recFolder, folderType, item, 1)

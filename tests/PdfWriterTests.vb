@@ -11,6 +11,7 @@ Public Class PdfWriterTests
             Dim pdf As New PdfWriter()
             pdf.FooterText = "Pie"
             pdf.Title("Título")
+            pdf.Mono(New String("x"c, 100))
             For i As Integer = 1 To 60
                 pdf.Paragraph("Línea " & i)
             Next
@@ -22,6 +23,8 @@ Public Class PdfWriterTests
             Assert.Contains("(Página 1 de 2) Tj", text)
             Assert.Contains("(Página 2 de 2) Tj", text)
             Assert.Contains("(Pie) Tj", text)
+            Assert.Contains("(" & New String("x"c, 92) & ") Tj", text)
+            Assert.Contains("(" & New String("x"c, 8) & ") Tj", text)
             Dim startxref As Integer = Integer.Parse(Regex.Match(text, "startxref\n(\d+)").Groups(1).Value)
             Assert.Equal("xref", text.Substring(startxref, 4))
             Dim entries = Regex.Matches(text.Substring(startxref), "(\d{10}) 00000 n \n")
