@@ -4,7 +4,6 @@ Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
 
 Public Class RecycleBinInventory
-    Inherits Object
 
     Private Const ssfBITBUCKET As Integer = 10
 
