@@ -159,7 +159,7 @@ Public Class PdfWriter
         ' grey.
         _current.Append("0.6 w 0.4 G ")
         _current.Append(F(MarginLeft)).Append(" ").Append(F(y)).Append(" m ")
-        _current.Append(F((PageWidth - MarginRight))).Append(" ").Append(F(y)).Append(" l S").Append(vbLf)
+        _current.Append(F(PageWidth - MarginRight)).Append(" ").Append(F(y)).Append(" l S").Append(vbLf)
         _current.Append("0 G")
         _current.Append(vbLf)
     End Sub
@@ -282,13 +282,11 @@ Public Class PdfWriter
                     sb.Append("\)")
                 ' Line breaks were already handled by splitting in Paragraph/Mono. Any left here
                 ' are dropped so the text stays within one Tj.
-                Case ChrW(13)
+                Case ControlChars.Cr
                     ' retorno de carro ignorado
-                    sb.Append("")
-                Case ChrW(10)
+                Case ControlChars.Lf
                     ' salto de línea ignorado
-                    sb.Append("")
-                Case ChrW(9)
+                Case ControlChars.Tab
                     sb.Append("    ")
                 Case Else
                     sb.Append(c)
@@ -336,14 +334,14 @@ Public Class PdfWriter
         Dim idxStartPages As Integer = 6
         Dim pageIds As New List(Of Integer)
         Dim contentIds As New List(Of Integer)
-        Dim next_idx As Integer = idxStartPages
+        Dim nextId As Integer = idxStartPages
         For p As Integer = 0 To numPages - 1
-            pageIds.Add(next_idx)
-            next_idx += 1
-            contentIds.Add(next_idx)
-            next_idx += 1
+            pageIds.Add(nextId)
+            nextId += 1
+            contentIds.Add(nextId)
+            nextId += 1
         Next
-        Dim totalObjs As Integer = next_idx - 1
+        Dim totalObjs As Integer = nextId - 1
         Dim kidsSb As New StringBuilder()
         For Each pid In pageIds
             kidsSb.Append(pid).Append(" 0 R ")
