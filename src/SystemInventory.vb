@@ -124,16 +124,16 @@ Public Class SystemInventory
                         ' Continue For leaves the Using blocks, so the open keys are still
                         ' disposed.
                         If uninst Is Nothing Then Continue For
-                        For Each sub1 As String In uninst.GetSubKeyNames()
+                        For Each subKeyName As String In uninst.GetSubKeyNames()
                             Try
-                                Using k = uninst.OpenSubKey(sub1)
+                                Using k = uninst.OpenSubKey(subKeyName)
                                     If k Is Nothing Then Continue For
                                     Dim dispName As String = TryCast(k.GetValue("DisplayName"), String)
                                     If String.IsNullOrWhiteSpace(dispName) Then Continue For
-                                    Dim sysAtt = k.GetValue("SystemComponent")
+                                    Dim systemComponent = k.GetValue("SystemComponent")
                                     ' The value is compared as text, so the DWORD 1 and the string
                                     ' "1" are both filtered.
-                                    If sysAtt IsNot Nothing AndAlso sysAtt.ToString() = "1" Then Continue For
+                                    If systemComponent IsNot Nothing AndAlso systemComponent.ToString() = "1" Then Continue For
                                     ' The set ignores case, so names differing only in case count
                                     ' as one program.
                                     If seen.Contains(dispName) Then Continue For
